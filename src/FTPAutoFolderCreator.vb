@@ -127,7 +127,9 @@ Public Class FTPAutoFolderCreator
                 Return
             End If
 
-            ' Check for log rotation
+            ' Check for log rotation: unread lines are read first, and reading records the
+            ' identity, so a log that has only grown keeps the identity it was read with
+            CheckForNewLogEntries()
             Dim currentIdentity = GetFileIdentity(logFilePath)
             If currentIdentity <> logFileIdentity Then
                 WriteLog("⚠️ Log rotation detected - resetting position...")
@@ -224,6 +226,7 @@ Public Class FTPAutoFolderCreator
 
             lastLogFileSize = currentSize
             ProcessNewLogEntries()
+            logFileIdentity = GetFileIdentity(logFilePath)
 
         Catch ex As Exception
             WriteLog($"✗ ERROR checking log: {ex.Message}")

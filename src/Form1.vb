@@ -163,9 +163,11 @@ Public Class Form1
             Dim lines() As String = txtLog.Lines
             ' Only the newest MAX_LOG_LINES lines are kept, e.g. 3005 lines drops the first 5.
             If lines IsNot Nothing AndAlso lines.Length > MAX_LOG_LINES Then
-                txtLog.Lines = lines.Skip(lines.Length - MAX_LOG_LINES).ToArray()
+                txtLog.Text = String.Join(Environment.NewLine, lines.Skip(lines.Length - MAX_LOG_LINES))
             End If
-            ' Replacing Lines resets the caret, so it is moved back to the end before scrolling.
+            ' The text is joined here, as Mono's Lines setter drops the trailing empty line and the
+            ' next append would then run on into the last one. Replacing the text resets the caret,
+            ' so it is moved back to the end before scrolling.
             txtLog.SelectionStart = txtLog.Text.Length
             txtLog.ScrollToCaret()
         End If

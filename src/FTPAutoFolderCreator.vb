@@ -83,6 +83,9 @@ Public Class FTPAutoFolderCreator
     End Sub
 
     Private Sub InitializeLogPosition()
+        ' Set under the read lock, so a read in progress can't overwrite the new position; if a
+        ' read holds it, the health check resets at its next tick
+        If Not Monitor.TryEnter(logReadLock, TimeSpan.FromMilliseconds(100)) Then Return
         Try
             Dim fi As New FileInfo(logFilePath)
             ' Always start from END of file on service start
@@ -94,14 +97,16 @@ Public Class FTPAutoFolderCreator
             ' Even on error, start from beginning to be safe
             lastPosition = 0
             lastLogFileSize = 0
+        Finally
+            Monitor.Exit(logReadLock)
         End Try
     End Sub
 
     Private Function GetFileIdentity(path As String) As String
         Try
             Dim fi As New FileInfo(path)
-            ' Use creation time + size as identity check
-            Return $"{fi.CreationTimeUtc.Ticks}_{fi.Length}"
+            ' Use creation time as identity check: the size changes whenever the log grows
+            Return $"{fi.CreationTimeUtc.Ticks}"
         Catch
             Return DateTime.UtcNow.Ticks.ToString()
         End Try
@@ -128,7 +133,7 @@ Public Class FTPAutoFolderCreator
             End If
 
             ' Check for log rotation: unread lines are read first, and reading records the
-            ' identity, so a log that has only grown keeps the identity it was read with
+            ' identity, as under Mono the creation time moves with each write
             CheckForNewLogEntries()
             Dim currentIdentity = GetFileIdentity(logFilePath)
             If currentIdentity <> logFileIdentity Then
@@ -267,11 +272,13 @@ Public Class FTPAutoFolderCreator
                         ' Read from last position to current end
                         stream.Seek(lastPosition, SeekOrigin.Begin)
                         bytesRead = stream.Read(buffer, 0, bytesToRead)
+                        ' Only whole lines are taken; a line still being written is read again next time
+                        Dim wholeLinesLength = Array.LastIndexOf(buffer, CByte(10)) + 1
 
-                        Dim newContent As String = Encoding.UTF8.GetString(buffer, 0, bytesRead)
+                        Dim newContent As String = Encoding.UTF8.GetString(buffer, 0, wholeLinesLength)
                         newLines = newContent.Split(New String() {vbCrLf, vbLf}, StringSplitOptions.None)
 
-                        lastPosition = stream.Position
+                        lastPosition += wholeLinesLength
                     End Using
                     Exit While ' Read successful
 
@@ -562,7 +569,7 @@ Public Class FTPAutoFolderCreator
             Dim dirInfo As New DirectoryInfo(folderPath)
             Dim dirSecurity = dirInfo.GetAccessControl()
             Dim rule As New System.Security.AccessControl.FileSystemAccessRule(
-                "Everyone",
+                System.Security.Principal.WindowsIdentity.GetCurrent().User,
                 System.Security.AccessControl.FileSystemRights.FullControl,
                 System.Security.AccessControl.InheritanceFlags.ContainerInherit Or
                 System.Security.AccessControl.InheritanceFlags.ObjectInherit,

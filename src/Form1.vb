@@ -229,6 +229,7 @@ Public Class Form1
                 
                 ' Each tick flips between 16pt and 14pt, so one full pulse takes two seconds.
                 heartbeatState = Not heartbeatState
+                Dim oldFont = lblHeartbeat.Font
                 If heartbeatState Then
                     lblHeartbeat.ForeColor = Color.LimeGreen
                     lblHeartbeat.Font = New Font(lblHeartbeat.Font.FontFamily, 16, FontStyle.Bold)
@@ -236,6 +237,7 @@ Public Class Form1
                     lblHeartbeat.ForeColor = Color.Green
                     lblHeartbeat.Font = New Font(lblHeartbeat.Font.FontFamily, 14, FontStyle.Bold)
                 End If
+                oldFont.Dispose()
                 
                 ' Update heartbeat color based on service activity
                 Dim lastActivity As DateTime = handler.GetLastActivityTime()

@@ -46,7 +46,10 @@ Public Class FormJobTests
         Dim root = NewRoot()
         Dim form = StartForm(root)
         Try
-            WriteLines(root, Cmd(1, "CWD /SA_Document/SA202/2025"), Cmd(1, "XMKD /BC_Document/B1"), Cmd(1, "CWD /Other/O1"))
+            ' A line the server is still writing is acted on once it is whole
+            File.AppendAllText(LogOf(root), Cmd(1, "CWD /SA_Document/SA2"))
+            PumpUntil(Function() False, 1.5)
+            WriteLines(root, "02/2025", Cmd(1, "XMKD /BC_Document/B1"), Cmd(1, "CWD /Other/O1"))
             Assert.True(PumpUntil(Function() Find(Of Label)(form, "lblFoldersCreated").Text = "Folders Created: 2"))
             Assert.True(Directory.Exists(Path.Combine(root, "SA_Document", "SA202", "2025")))
             Assert.True(Directory.Exists(Path.Combine(root, "BC_Document", "B1")))

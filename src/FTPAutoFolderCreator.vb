@@ -387,7 +387,7 @@ Public Class FTPAutoFolderCreator
 
                         ' Always track current directory (for STOR-time resolution)
                         ' but only update DesiredDirRel if it's a different target
-                        si.CurrentDirRel = rel  ' NEW: track current position separately
+                        si.CurrentDirRel = rel  ' tracked apart from the target
 
                         Dim isSameTarget = String.Equals(si.DesiredDirRel, rel, StringComparison.OrdinalIgnoreCase)
                         If Not isSameTarget Then
@@ -407,7 +407,7 @@ Public Class FTPAutoFolderCreator
                             .FileName = fileName,
                             .SeenAtUtc = If(tsUtc = DateTime.MinValue, DateTime.UtcNow, tsUtc),
                             .StorRelDir = storRel,
-                            .CurrentDirRel = si.CurrentDirRel ' NEW: snapshot location at STOR time
+                            .CurrentDirRel = si.CurrentDirRel ' snapshot location at STOR time
                         })
 
                     Case "QUIT"
@@ -433,7 +433,7 @@ Public Class FTPAutoFolderCreator
                             Exit Sub
                         End If
 
-                        ' ✅ Queue move with DESIRED target
+                        ' Queue move with DESIRED target
                         QueueMoveJob(sid, item, desired)
                     End If
                 End If
@@ -692,7 +692,7 @@ Public Class FTPAutoFolderCreator
         End Try
     End Sub
 
-    ' ✅ NEW: Wait for ANY of the candidate paths to appear (polling)
+    ' Wait for ANY of the candidate paths to appear (polling)
     Private Function WaitForAnySourceAppear(paths As List(Of String), maxWaitMs As Integer) As String
         Dim sw = Stopwatch.StartNew()
         While sw.ElapsedMilliseconds < maxWaitMs AndAlso Not stopRequested

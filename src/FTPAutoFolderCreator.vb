@@ -47,8 +47,7 @@ Public Class FTPAutoFolderCreator
             message.StartsWith("⚠️", StringComparison.OrdinalIgnoreCase)
 
         If Not important Then Return
-        Dim line = $"[{DateTime.Now:HH:mm:ss}] {message}"
-        PushLog(line)
+        PushLog($"[{DateTime.Now:HH:mm:ss}] {message}")
     End Sub
 
     ' ===== Service Constructor =====
@@ -412,8 +411,7 @@ Public Class FTPAutoFolderCreator
 
                     Case "QUIT"
                         ' End of session
-                        Dim dummy As SessionInfo = Nothing
-                        sessions.TryRemove(sid, dummy)
+                        sessions.TryRemove(sid, Nothing)
                 End Select
 
                 Exit Sub ' handled command
@@ -487,8 +485,7 @@ Public Class FTPAutoFolderCreator
         If p.StartsWith("ftp://", StringComparison.OrdinalIgnoreCase) OrElse
            p.StartsWith("ftps://", StringComparison.OrdinalIgnoreCase) Then
             Try
-                Dim u As New Uri(p)
-                p = u.AbsolutePath
+                p = New Uri(p).AbsolutePath
             Catch
             End Try
         End If
@@ -533,7 +530,7 @@ Public Class FTPAutoFolderCreator
         If p.StartsWith("ftp://", StringComparison.OrdinalIgnoreCase) OrElse
            p.StartsWith("ftps://", StringComparison.OrdinalIgnoreCase) Then
             Try
-                Dim u As New Uri(p) : p = u.AbsolutePath
+                p = New Uri(p).AbsolutePath
             Catch
             End Try
         End If
@@ -542,8 +539,7 @@ Public Class FTPAutoFolderCreator
         If Not p.Contains("\") Then Return ""
         Dim dir = Path.GetDirectoryName(p)
         If String.IsNullOrWhiteSpace(dir) Then Return ""
-        Dim norm = NormalizeToAllowedRelPath(dir)
-        Return norm
+        Return NormalizeToAllowedRelPath(dir)
     End Function
 
     ' ========= File system operations =========
@@ -804,8 +800,7 @@ Public Class FTPAutoFolderCreator
         Dim now = DateTime.UtcNow
         For Each kv In sessions.ToArray()
             If (now - kv.Value.LastSeenUtc) > maxIdle Then
-                Dim dummy As SessionInfo = Nothing
-                sessions.TryRemove(kv.Key, dummy)
+                sessions.TryRemove(kv.Key, Nothing)
             End If
         Next
     End Sub
